@@ -1,0 +1,147 @@
+/* Stand-in for Windows' avicap32.dll capture window and User32.dll's SendMessage, with a stand-in
+   camera, under Mono on Linux. A capture window is an X11 child window of the host control; the
+   stand-in camera makes 320x240, 24-bit frames, each computed from its frame number. The stub
+   opens a Display of its own and guards every Xlib call on it, and all state, with one mutex. */
+#include <X11/Xlib.h>
+#include <X11/Xutil.h>
+#include <poll.h>
+#include <pthread.h>
+#include <stdint.h>
+#include <stdlib.h>
+#include <string.h>
+#include <time.h>
+
+#define W 320
+#define H 240
+#define IMG (W * 3 * H) /* each row is 960 bytes, already a multiple of 4 */
+#define WS_VISIBLE 0x10000000
+enum { SET_CALLBACK_ERROR = 1026, SET_CALLBACK_STATUS = 1027, SET_CALLBACK_VIDEOSTREAM = 1030,
+       DRIVER_CONNECT = 1034, DRIVER_DISCONNECT = 1035, SET_PREVIEW = 1074,
+       SET_PREVIEWRATE = 1076, SET_SCALE = 1077 };
+
+typedef struct Cap {
+    Window win;
+    GC gc;
+    int w, h, connected, run, preview, scale, rate;
+    unsigned n;               /* frames taken so far */
+    unsigned char frame[IMG]; /* the newest frame: DIB bits, BGR, bottom-up */
+    pthread_t worker;
+    struct Cap *next;
+} Cap;
+
+static pthread_mutex_t mu = PTHREAD_MUTEX_INITIALIZER;
+static Display *dpy;
+static Cap *caps;
+
+static Cap *find(Window win) {
+    Cap *c = caps;
+    while (c && c->win != win) c = c->next;
+    return c;
+}
+
+static long long now_us(void) {
+    struct timespec t;
+    clock_gettime(CLOCK_MONOTONIC, &t);
+    return t.tv_sec * 1000000LL + t.tv_nsec / 1000;
+}
+
+/* The stand-in camera: a pattern that moves a step each frame. */
+static void take(Cap *c) {
+    unsigned k = c->n++;
+    for (int y = 0; y < H; y++) {
+        unsigned char *p = c->frame + (H - 1 - y) * W * 3;
+        for (int x = 0; x < W; x++, p += 3) {
+            p[0] = (x ^ y) + k;
+            p[1] = y + 2 * k;
+            p[2] = x + 4 * k;
+        }
+    }
+}
+
+static void paint(Cap *c) {
+    int dw = c->scale ? c->w : W, dh = c->scale ? c->h : H;
+    uint32_t *px = malloc((size_t)dw * dh * 4);
+    for (int y = 0; y < dh; y++)
+        for (int x = 0; x < dw; x++) {
+            unsigned char *p = c->frame + ((H - 1 - y * H / dh) * W + x * W / dw) * 3;
+            px[y * dw + x] = p[2] << 16 | p[1] << 8 | p[0];
+        }
+    XImage *im = XCreateImage(dpy, DefaultVisual(dpy, DefaultScreen(dpy)), DefaultDepth(dpy, DefaultScreen(dpy)),
+                              ZPixmap, 0, (char *)px, dw, dh, 32, 0);
+    XPutImage(dpy, c->win, c->gc, im, 0, 0, 0, 0, dw, dh);
+    XDestroyImage(im);
+    XFlush(dpy);
+}
+
+static void *work(void *arg) {
+    Cap *c = arg;
+    struct pollfd fd = {ConnectionNumber(dpy), POLLIN, 0};
+    long long next_preview = 0;
+    pthread_mutex_lock(&mu);
+    while (c->run) {
+        XEvent e;
+        while (XPending(dpy)) XNextEvent(dpy, &e);
+        long long t = now_us();
+        if (c->preview && t >= next_preview) {
+            take(c);
+            paint(c);
+            next_preview = t + c->rate * 1000LL;
+        }
+        pthread_mutex_unlock(&mu);
+        poll(&fd, 1, 10);
+        pthread_mutex_lock(&mu);
+    }
+    pthread_mutex_unlock(&mu);
+    return NULL;
+}
+
+void *capCreateCaptureWindowA(const char *name, int style, int x, int y, int w, int h, void *parent, int id) {
+    Cap *c = NULL;
+    pthread_mutex_lock(&mu);
+    if (!dpy) dpy = XOpenDisplay(NULL);
+    if (parent && dpy) {
+        c = calloc(1, sizeof *c);
+        c->w = w;
+        c->h = h;
+        c->win = XCreateSimpleWindow(dpy, (Window)parent, x, y, w, h, 0, 0, 0);
+        c->gc = XCreateGC(dpy, c->win, 0, NULL);
+        if (style & WS_VISIBLE) XMapWindow(dpy, c->win);
+        XSync(dpy, False);
+        c->next = caps;
+        caps = c;
+    }
+    pthread_mutex_unlock(&mu);
+    return c ? (void *)c->win : NULL;
+}
+
+static int handle(Cap *c, int msg, int wp, int64_t lp) {
+    switch (msg) {
+    case DRIVER_CONNECT:
+        if (wp != 0) return 0;
+        if (!c->connected) {
+            c->connected = c->run = 1;
+            pthread_create(&c->worker, NULL, work, c);
+        }
+        return 1;
+    case DRIVER_DISCONNECT:
+        if (!c->connected) return 0;
+        c->connected = c->run = c->preview = 0;
+        return 1;
+    case SET_PREVIEW: c->preview = wp; return 1;
+    case SET_PREVIEWRATE: c->rate = wp; return 1;
+    case SET_SCALE: c->scale = wp; return 1;
+    case SET_CALLBACK_ERROR:
+    case SET_CALLBACK_STATUS:
+    case SET_CALLBACK_VIDEOSTREAM: return lp == 0; /* a zero lParam registers no callback */
+    }
+    return 0; /* SET_OVERLAY: the stand-in camera has no overlay hardware */
+}
+
+int SendMessage(void *hwnd, int msg, int wp, int64_t lp) {
+    pthread_mutex_lock(&mu);
+    Cap *c = hwnd ? find((Window)hwnd) : NULL;
+    int r = c ? handle(c, msg, wp, lp) : 0;
+    pthread_mutex_unlock(&mu);
+    if (r && msg == DRIVER_DISCONNECT) pthread_join(c->worker, NULL);
+    return r;
+}
