@@ -3,10 +3,12 @@
    stand-in camera makes 320x240, 24-bit frames, each computed from its frame number. The stub
    opens a Display of its own and guards every Xlib call on it, and all state, with one mutex. */
 #include <X11/Xlib.h>
+#include <X11/Xatom.h>
 #include <X11/Xutil.h>
 #include <poll.h>
 #include <pthread.h>
 #include <stdint.h>
+#include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
 #include <time.h>
@@ -14,10 +16,12 @@
 #define W 320
 #define H 240
 #define IMG (W * 3 * H) /* each row is 960 bytes, already a multiple of 4 */
+#define BMP (14 + 40 + IMG)
 #define WS_VISIBLE 0x10000000
 enum { SET_CALLBACK_ERROR = 1026, SET_CALLBACK_STATUS = 1027, SET_CALLBACK_VIDEOSTREAM = 1030,
-       DRIVER_CONNECT = 1034, DRIVER_DISCONNECT = 1035, SET_PREVIEW = 1074,
-       SET_PREVIEWRATE = 1076, SET_SCALE = 1077 };
+       DRIVER_CONNECT = 1034, DRIVER_DISCONNECT = 1035, SAVEDIB = 1049,
+       EDIT_COPY = 1054, SET_PREVIEW = 1074,
+       SET_PREVIEWRATE = 1076, SET_SCALE = 1077, GRAB_FRAME = 1084 };
 
 typedef struct Cap {
     Window win;
@@ -25,6 +29,7 @@ typedef struct Cap {
     int w, h, connected, run, preview, scale, rate;
     unsigned n;               /* frames taken so far */
     unsigned char frame[IMG]; /* the newest frame: DIB bits, BGR, bottom-up */
+    unsigned char *copy;      /* the frame as BMP bytes while it is on the CLIPBOARD selection */
     pthread_t worker;
     struct Cap *next;
 } Cap;
@@ -32,6 +37,7 @@ typedef struct Cap {
 static pthread_mutex_t mu = PTHREAD_MUTEX_INITIALIZER;
 static Display *dpy;
 static Cap *caps;
+static Atom CLIPBOARD, TARGETS, IMAGE_BMP;
 
 static Cap *find(Window win) {
     Cap *c = caps;
@@ -58,6 +64,61 @@ static void take(Cap *c) {
     }
 }
 
+static void put32(unsigned char *b, int at, uint32_t v) { memcpy(b + at, &v, 4); }
+
+/* The BITMAPINFOHEADER of a frame. */
+static void put_info(unsigned char *b) {
+    memset(b, 0, 40);
+    put32(b, 0, 40);
+    put32(b, 4, W);
+    put32(b, 8, H);
+    put32(b, 12, 1 | 24 << 16); /* one plane, 24 bits */
+    put32(b, 20, IMG);
+}
+
+/* The newest frame, taking one if none has been taken, as a BMP file's bytes. */
+static void put_bmp(Cap *c, unsigned char *b) {
+    if (!c->n) take(c);
+    memset(b, 0, 14);
+    memcpy(b, "BM", 2);
+    put32(b, 2, BMP);
+    put32(b, 10, 14 + 40);
+    put_info(b + 14);
+    memcpy(b + 14 + 40, c->frame, IMG);
+}
+
+static int save_dib(Cap *c, const char *path) {
+    FILE *f = fopen(path, "wb");
+    if (!f) return 0;
+    unsigned char *b = malloc(BMP);
+    put_bmp(c, b);
+    int ok = fwrite(b, BMP, 1, f) == 1;
+    ok = !fclose(f) && ok;
+    if (!ok) remove(path);
+    free(b);
+    return ok;
+}
+
+/* Answers a request for the CLIPBOARD selection at once; a target it has no copy for gets None. */
+static void answer(Cap *c, XSelectionRequestEvent *q) {
+    XSelectionEvent a = {SelectionNotify, 0, True, dpy, q->requestor, q->selection, q->target, None, q->time};
+    if (c && c->copy && q->target == TARGETS) {
+        Atom targets[] = {TARGETS, IMAGE_BMP, XA_BITMAP};
+        XChangeProperty(dpy, q->requestor, q->property, XA_ATOM, 32, PropModeReplace, (unsigned char *)targets, 3);
+        a.property = q->property;
+    } else if (c && c->copy && (q->target == IMAGE_BMP || q->target == XA_BITMAP)) {
+        XChangeProperty(dpy, q->requestor, q->property, q->target, 8, PropModeReplace, c->copy, BMP);
+        a.property = q->property;
+    }
+    XSendEvent(dpy, q->requestor, False, 0, (XEvent *)&a);
+    XFlush(dpy);
+}
+
+static void drop_copy(Cap *c) {
+    free(c->copy);
+    c->copy = NULL;
+}
+
 static void paint(Cap *c) {
     int dw = c->scale ? c->w : W, dh = c->scale ? c->h : H;
     uint32_t *px = malloc((size_t)dw * dh * 4);
@@ -80,7 +141,12 @@ static void *work(void *arg) {
     pthread_mutex_lock(&mu);
     while (c->run) {
         XEvent e;
-        while (XPending(dpy)) XNextEvent(dpy, &e);
+        while (XPending(dpy)) { /* events for any of the stub's windows, whichever worker reads them */
+            XNextEvent(dpy, &e);
+            Cap *owner = find(e.xany.window);
+            if (e.type == SelectionRequest) answer(owner, &e.xselectionrequest);
+            if (e.type == SelectionClear && owner) drop_copy(owner);
+        }
         long long t = now_us();
         if (c->preview && t >= next_preview) {
             take(c);
@@ -98,7 +164,11 @@ static void *work(void *arg) {
 void *capCreateCaptureWindowA(const char *name, int style, int x, int y, int w, int h, void *parent, int id) {
     Cap *c = NULL;
     pthread_mutex_lock(&mu);
-    if (!dpy) dpy = XOpenDisplay(NULL);
+    if (!dpy && (dpy = XOpenDisplay(NULL))) {
+        CLIPBOARD = XInternAtom(dpy, "CLIPBOARD", False);
+        TARGETS = XInternAtom(dpy, "TARGETS", False);
+        IMAGE_BMP = XInternAtom(dpy, "image/bmp", False);
+    }
     if (parent && dpy) {
         c = calloc(1, sizeof *c);
         c->w = w;
@@ -126,6 +196,22 @@ static int handle(Cap *c, int msg, int wp, int64_t lp) {
     case DRIVER_DISCONNECT:
         if (!c->connected) return 0;
         c->connected = c->run = c->preview = 0;
+        drop_copy(c);
+        if (XGetSelectionOwner(dpy, CLIPBOARD) == c->win) XSetSelectionOwner(dpy, CLIPBOARD, None, CurrentTime);
+        XFlush(dpy);
+        return 1;
+    case SAVEDIB: return c->connected && save_dib(c, (const char *)(intptr_t)lp);
+    case GRAB_FRAME:
+        if (!c->connected) return 0;
+        take(c);
+        c->preview = 0; /* as the real driver does */
+        return 1;
+    case EDIT_COPY:
+        if (!c->connected) return 0;
+        if (!c->copy) c->copy = malloc(BMP);
+        put_bmp(c, c->copy);
+        XSetSelectionOwner(dpy, CLIPBOARD, c->win, CurrentTime);
+        XFlush(dpy);
         return 1;
     case SET_PREVIEW: c->preview = wp; return 1;
     case SET_PREVIEWRATE: c->rate = wp; return 1;
@@ -139,7 +225,7 @@ static int handle(Cap *c, int msg, int wp, int64_t lp) {
 
 int SendMessage(void *hwnd, int msg, int wp, int64_t lp) {
     pthread_mutex_lock(&mu);
-    Cap *c = hwnd ? find((Window)hwnd) : NULL;
+    Cap *c = find((Window)hwnd);
     int r = c ? handle(c, msg, wp, lp) : 0;
     pthread_mutex_unlock(&mu);
     if (r && msg == DRIVER_DISCONNECT) pthread_join(c->worker, NULL);

@@ -1,3 +1,5 @@
+Imports System.Drawing
+Imports System.IO
 Imports System.Windows.Forms
 Imports Xunit
 
@@ -38,6 +40,44 @@ Public Class CameraTests
         Assert.True(cam.Start())
         cam.Stop()
         Assert.True(cam.Start())
+        cam.Stop()
+    End Sub
+
+    <Fact>
+    Public Sub GrabImageWritesFrameOnlyWhileStarted()
+        Dim cam = NewCamera()
+        Dim path = IO.Path.GetTempFileName()
+        File.Delete(path)
+        cam.GrabImage(path)
+        Assert.False(File.Exists(path))
+        Assert.True(cam.Start())
+        cam.GrabImage(path)
+        Using picture = Image.FromFile(path)
+            Assert.Equal(New Size(320, 240), picture.Size)
+        End Using
+        File.Delete(path)
+        cam.Stop()
+        cam.GrabImage(path)
+        Assert.False(File.Exists(path))
+    End Sub
+
+    <Fact>
+    Public Sub CaptureImageLeavesClipboardEmptyAndCameraRunning()
+        Dim cam = NewCamera()
+        Assert.True(cam.Start())
+        Clipboard.SetText("before")
+        Assert.True(Clipboard.ContainsText())
+        Dim watch = Diagnostics.Stopwatch.StartNew()
+        cam.CaptureImage()
+        ' Mono asks the stand-in for each clipboard format and waits up to 4 s for each answer.
+        Assert.InRange(watch.ElapsedMilliseconds, 0, 3000)
+        Assert.False(Clipboard.ContainsText())
+        Assert.False(Clipboard.ContainsImage())
+        Dim path = IO.Path.GetTempFileName()
+        File.Delete(path)
+        cam.GrabImage(path)
+        Assert.True(File.Exists(path))
+        File.Delete(path)
         cam.Stop()
     End Sub
 End Class
