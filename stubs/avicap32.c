@@ -17,11 +17,14 @@
 #define H 240
 #define IMG (W * 3 * H) /* each row is 960 bytes, already a multiple of 4 */
 #define BMP (14 + 40 + IMG)
+#define CHUNK (8 + IMG) /* a '00db' chunk of the AVI's movi list */
+#define FRAME_US 66667 /* 15 frames a second, the driver's default rate */
 #define WS_VISIBLE 0x10000000
-enum { SET_CALLBACK_ERROR = 1026, SET_CALLBACK_STATUS = 1027, SET_CALLBACK_VIDEOSTREAM = 1030,
+enum { FILE_SET_CAPTURE_FILEA = 1044, SET_CALLBACK_ERROR = 1026, SET_CALLBACK_STATUS = 1027, SET_CALLBACK_VIDEOSTREAM = 1030,
        DRIVER_CONNECT = 1034, DRIVER_DISCONNECT = 1035, SAVEDIB = 1049,
        EDIT_COPY = 1054, SET_PREVIEW = 1074,
-       SET_PREVIEWRATE = 1076, SET_SCALE = 1077, GRAB_FRAME = 1084 };
+       SET_PREVIEWRATE = 1076, SET_SCALE = 1077, GRAB_FRAME = 1084, SEQUENCE = 1086,
+       STOP = 1092 };
 
 typedef struct Cap {
     Window win;
@@ -30,6 +33,10 @@ typedef struct Cap {
     unsigned n;               /* frames taken so far */
     unsigned char frame[IMG]; /* the newest frame: DIB bits, BGR, bottom-up */
     unsigned char *copy;      /* the frame as BMP bytes while it is on the CLIPBOARD selection */
+    char capture_file[4096];
+    FILE *avi;                /* open while recording */
+    uint32_t recorded;
+    long long next_record;
     pthread_t worker;
     struct Cap *next;
 } Cap;
@@ -119,6 +126,87 @@ static void drop_copy(Cap *c) {
     c->copy = NULL;
 }
 
+/* The AVI's headers up to the movi list's data, for `frames` frames. */
+static void put_avi_headers(unsigned char *b, uint32_t frames) {
+    uint32_t movi = 4 + frames * CHUNK;
+    memset(b, 0, 224);
+    memcpy(b, "RIFF", 4);
+    put32(b, 4, 220 + movi + 16 * frames);
+    memcpy(b + 8, "AVI LIST", 8);
+    put32(b, 16, 192);
+    memcpy(b + 20, "hdrlavih", 8);
+    put32(b, 28, 56);
+    put32(b, 32, FRAME_US);
+    put32(b, 36, IMG * 15);
+    put32(b, 44, 0x10); /* AVIF_HASINDEX */
+    put32(b, 48, frames);
+    put32(b, 56, 1); /* streams */
+    put32(b, 60, IMG);
+    put32(b, 64, W);
+    put32(b, 68, H);
+    memcpy(b + 88, "LIST", 4);
+    put32(b, 92, 116);
+    memcpy(b + 96, "strlstrh", 8);
+    put32(b, 104, 56);
+    memcpy(b + 108, "vidsDIB ", 8);
+    put32(b, 128, 1);  /* scale */
+    put32(b, 132, 15); /* rate: frames a second is rate / scale */
+    put32(b, 140, frames);
+    put32(b, 144, IMG);
+    put32(b, 148, -1); /* default quality */
+    put32(b, 152, IMG);
+    put32(b, 160, W | H << 16); /* rcFrame's right and bottom */
+    memcpy(b + 164, "strf", 4);
+    put32(b, 168, 40);
+    put_info(b + 172);
+    memcpy(b + 212, "LIST", 4);
+    put32(b, 216, movi);
+    memcpy(b + 220, "movi", 4);
+}
+
+static int start_record(Cap *c) {
+    unsigned char b[224];
+    if (!c->connected || !c->capture_file[0] || !(c->avi = fopen(c->capture_file, "wb"))) return 0;
+    put_avi_headers(b, 0);
+    fwrite(b, sizeof b, 1, c->avi);
+    c->recorded = 0;
+    c->next_record = now_us();
+    return 1;
+}
+
+static void record_frame(Cap *c) {
+    unsigned char b[8];
+    take(c);
+    memcpy(b, "00db", 4);
+    put32(b, 4, IMG);
+    fwrite(b, 8, 1, c->avi);
+    fwrite(c->frame, IMG, 1, c->avi);
+    c->recorded++;
+    c->next_record += FRAME_US;
+}
+
+/* Writes idx1 and the sizes and frame counts that only the end of the recording knows. */
+static int stop_record(Cap *c) {
+    unsigned char b[224];
+    if (!c->avi) return 0;
+    memcpy(b, "idx1", 4);
+    put32(b, 4, 16 * c->recorded);
+    fwrite(b, 8, 1, c->avi);
+    for (uint32_t i = 0; i < c->recorded; i++) {
+        memcpy(b, "00db", 4);
+        put32(b, 4, 0x10); /* AVIIF_KEYFRAME */
+        put32(b, 8, 4 + i * CHUNK);
+        put32(b, 12, IMG);
+        fwrite(b, 16, 1, c->avi);
+    }
+    put_avi_headers(b, c->recorded);
+    fseek(c->avi, 0, SEEK_SET);
+    fwrite(b, sizeof b, 1, c->avi);
+    fclose(c->avi);
+    c->avi = NULL;
+    return 1;
+}
+
 static void paint(Cap *c) {
     int dw = c->scale ? c->w : W, dh = c->scale ? c->h : H;
     uint32_t *px = malloc((size_t)dw * dh * 4);
@@ -153,6 +241,7 @@ static void *work(void *arg) {
             paint(c);
             next_preview = t + c->rate * 1000LL;
         }
+        if (c->avi && t >= c->next_record) record_frame(c);
         pthread_mutex_unlock(&mu);
         poll(&fd, 1, 10);
         pthread_mutex_lock(&mu);
@@ -196,6 +285,7 @@ static int handle(Cap *c, int msg, int wp, int64_t lp) {
     case DRIVER_DISCONNECT:
         if (!c->connected) return 0;
         c->connected = c->run = c->preview = 0;
+        stop_record(c);
         drop_copy(c);
         if (XGetSelectionOwner(dpy, CLIPBOARD) == c->win) XSetSelectionOwner(dpy, CLIPBOARD, None, CurrentTime);
         XFlush(dpy);
@@ -213,6 +303,11 @@ static int handle(Cap *c, int msg, int wp, int64_t lp) {
         XSetSelectionOwner(dpy, CLIPBOARD, c->win, CurrentTime);
         XFlush(dpy);
         return 1;
+    case FILE_SET_CAPTURE_FILEA:
+        snprintf(c->capture_file, sizeof c->capture_file, "%s", (const char *)(intptr_t)lp);
+        return 1;
+    case SEQUENCE: return !c->avi && start_record(c);
+    case STOP: return stop_record(c);
     case SET_PREVIEW: c->preview = wp; return 1;
     case SET_PREVIEWRATE: c->rate = wp; return 1;
     case SET_SCALE: c->scale = wp; return 1;

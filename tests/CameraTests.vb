@@ -80,4 +80,31 @@ Public Class CameraTests
         File.Delete(path)
         cam.Stop()
     End Sub
+
+    <Fact>
+    Public Sub RecordWritesAviOnlyWhileStarted()
+        Dim cam = NewCamera()
+        Dim path = IO.Path.GetTempFileName()
+        File.Delete(path)
+        cam.StartRecord(path)
+        Assert.False(File.Exists(path))
+        Assert.True(cam.Start())
+        cam.StartRecord(path)
+        Threading.Thread.Sleep(1000)
+        cam.StopRecord()
+        cam.Stop()
+        Dim bytes = File.ReadAllBytes(path)
+        File.Delete(path)
+        Dim ascii = System.Text.Encoding.ASCII
+        Assert.Equal("RIFF", ascii.GetString(bytes, 0, 4))
+        Assert.Equal("AVI ", ascii.GetString(bytes, 8, 4))
+        Dim frames = BitConverter.ToInt32(bytes, 48) ' the avih frame count
+        Assert.InRange(frames, 1, 100)
+        Dim chunks = 0, at = 224 ' the movi list's first chunk
+        While ascii.GetString(bytes, at, 4) = "00db"
+            chunks += 1
+            at += 8 + BitConverter.ToInt32(bytes, at + 4)
+        End While
+        Assert.Equal(frames, chunks)
+    End Sub
 End Class
