@@ -21,11 +21,27 @@ Public Class CameraTests
         Return New Camera(host.Handle, 10, 10, 320, 240)
     End Function
 
+    ' Whether the pixels on screen at the camera's rectangle inside the host change within 200 ms,
+    ' looking at two opposite corners.
+    Private Function PreviewMoves() As Boolean
+        Dim shots(1) As Bitmap
+        For i = 0 To 1
+            Threading.Thread.Sleep(200)
+            shots(i) = New Bitmap(320, 240)
+            Using g = Graphics.FromImage(shots(i))
+                g.CopyFromScreen(host.PointToScreen(New Point(10, 10)), Point.Empty, shots(i).Size)
+            End Using
+        Next
+        Return shots(0).GetPixel(0, 0) <> shots(1).GetPixel(0, 0) AndAlso
+            shots(0).GetPixel(319, 239) <> shots(1).GetPixel(319, 239)
+    End Function
+
     <Fact>
-    Public Sub StartShowsPreviewAndRepeatStartIsTrue()
+    Public Sub StartShowsMovingPreviewAndRepeatStartIsTrue()
         Dim cam = NewCamera()
         Assert.True(cam.Start())
         Assert.True(cam.Start())
+        Assert.True(PreviewMoves())
         cam.Stop()
     End Sub
 
@@ -39,7 +55,9 @@ Public Class CameraTests
         Dim cam = NewCamera()
         Assert.True(cam.Start())
         cam.Stop()
+        Assert.False(PreviewMoves())
         Assert.True(cam.Start())
+        Assert.True(PreviewMoves())
         cam.Stop()
     End Sub
 
