@@ -21,6 +21,11 @@ Public Class CameraTests
         Return New Camera(host.Handle, 10, 10, 320, 240)
     End Function
 
+    ' A path in the temp folder where no file is.
+    Private Shared Function NewPath() As String
+        Return IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString())
+    End Function
+
     ' Whether the pixels on screen at the camera's rectangle inside the host change within 200 ms,
     ' looking at two opposite corners.
     Private Function PreviewMoves() As Boolean
@@ -64,8 +69,7 @@ Public Class CameraTests
     <Fact>
     Public Sub GrabImageWritesFrameOnlyWhileStarted()
         Dim cam = NewCamera()
-        Dim path = IO.Path.GetTempFileName()
-        File.Delete(path)
+        Dim path = NewPath()
         cam.GrabImage(path)
         Assert.False(File.Exists(path))
         Assert.True(cam.Start())
@@ -91,8 +95,7 @@ Public Class CameraTests
         Assert.InRange(watch.ElapsedMilliseconds, 0, 3000)
         Assert.False(Clipboard.ContainsText())
         Assert.False(Clipboard.ContainsImage())
-        Dim path = IO.Path.GetTempFileName()
-        File.Delete(path)
+        Dim path = NewPath()
         cam.GrabImage(path)
         Assert.True(File.Exists(path))
         File.Delete(path)
@@ -102,8 +105,7 @@ Public Class CameraTests
     <Fact>
     Public Sub RecordWritesAviOnlyWhileStarted()
         Dim cam = NewCamera()
-        Dim path = IO.Path.GetTempFileName()
-        File.Delete(path)
+        Dim path = NewPath()
         cam.StartRecord(path)
         Assert.False(File.Exists(path))
         Assert.True(cam.Start())
