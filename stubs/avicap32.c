@@ -20,11 +20,10 @@
 #define CHUNK (8 + IMG) /* a '00db' chunk of the AVI's movi list */
 #define FRAME_US 66667 /* 15 frames a second, the driver's default rate */
 #define WS_VISIBLE 0x10000000
-enum { FILE_SET_CAPTURE_FILEA = 1044, SET_CALLBACK_ERROR = 1026, SET_CALLBACK_STATUS = 1027, SET_CALLBACK_VIDEOSTREAM = 1030,
-       DRIVER_CONNECT = 1034, DRIVER_DISCONNECT = 1035, SAVEDIB = 1049,
-       EDIT_COPY = 1054, SET_PREVIEW = 1074,
-       SET_PREVIEWRATE = 1076, SET_SCALE = 1077, GRAB_FRAME = 1084, SEQUENCE = 1086,
-       STOP = 1092 };
+enum { SET_CALLBACK_ERROR = 1026, SET_CALLBACK_STATUS = 1027, SET_CALLBACK_VIDEOSTREAM = 1030,
+       DRIVER_CONNECT = 1034, DRIVER_DISCONNECT = 1035, FILE_SET_CAPTURE_FILEA = 1044, SAVEDIB = 1049,
+       EDIT_COPY = 1054, SET_PREVIEW = 1074, SET_PREVIEWRATE = 1076, SET_SCALE = 1077,
+       GRAB_FRAME = 1084, SEQUENCE = 1086, STOP = 1092 };
 
 typedef struct Cap {
     Window win;
@@ -166,7 +165,7 @@ static void put_avi_headers(unsigned char *b, uint32_t frames) {
 
 static int start_record(Cap *c) {
     unsigned char b[224];
-    if (!c->connected || !c->capture_file[0] || !(c->avi = fopen(c->capture_file, "wb"))) return 0;
+    if (!c->connected || c->avi || !c->capture_file[0] || !(c->avi = fopen(c->capture_file, "wb"))) return 0;
     put_avi_headers(b, 0);
     fwrite(b, sizeof b, 1, c->avi);
     c->recorded = 0;
@@ -306,7 +305,7 @@ static int handle(Cap *c, int msg, int wp, int64_t lp) {
     case FILE_SET_CAPTURE_FILEA:
         snprintf(c->capture_file, sizeof c->capture_file, "%s", (const char *)(intptr_t)lp);
         return 1;
-    case SEQUENCE: return !c->avi && start_record(c);
+    case SEQUENCE: return start_record(c);
     case STOP: return stop_record(c);
     case SET_PREVIEW: c->preview = wp; return 1;
     case SET_PREVIEWRATE: c->rate = wp; return 1;
