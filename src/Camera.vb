@@ -14,10 +14,10 @@ Public Class Camera
         (ByVal hWnd As IntPtr, ByVal psVideoFormat As IntPtr, _
         ByVal wSize As Integer) As Integer
     Private Declare Function SendMessage Lib "User32.dll" _
-        Alias "SendMessage" (ByVal hWnd As IntPtr, _
+        Alias "SendMessageA" (ByVal hWnd As IntPtr, _
         ByVal wMsg As Integer, _
         ByVal wParam As Integer, _
-        ByVal lParam As Long) As Boolean
+        ByVal lParam As IntPtr) As Boolean
 
     Private Const WM_USER = 1024
 
@@ -248,7 +248,7 @@ Public Class Camera
         Dim ip As IntPtr = Marshal.StringToHGlobalAnsi(path)
         ' The path goes to the driver as a pointer to an ANSI string, so characters outside the
         ' ANSI code page cannot reach the file name.
-        SendMessage(hWndC, WM_CAP_SAVEDIB, 0, ip.ToInt64)
+        SendMessage(hWndC, WM_CAP_SAVEDIB, 0, ip)
     End Sub
 
     ''' <summary>
@@ -258,7 +258,7 @@ Public Class Camera
     Public Sub StartRecord(ByVal path As String)
         ' The capture file has to be set before WM_CAP_SEQUENCE, because the sequence writes to
         ' whatever file is set at that moment.
-        SendMessage(hWndC, WM_CAP_FILE_SET_CAPTURE_FILEA, 0, System.Runtime.InteropServices.Marshal.StringToHGlobalAnsi(path).ToInt64())
+        SendMessage(hWndC, WM_CAP_FILE_SET_CAPTURE_FILEA, 0, System.Runtime.InteropServices.Marshal.StringToHGlobalAnsi(path))
         SendMessage(hWndC, WM_CAP_SEQUENCE, 0, 0)
     End Sub
 

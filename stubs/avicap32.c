@@ -1,4 +1,4 @@
-/* Stand-in for Windows' avicap32.dll capture window and User32.dll's SendMessage, with a stand-in
+/* Stand-in for Windows' avicap32.dll capture window and User32.dll's SendMessageA, with a stand-in
    camera, under Mono on Linux. A capture window is an X11 child window of the host control; the
    stand-in camera makes 320x240, 24-bit frames, each computed from its frame number. The stub
    opens a Display of its own and guards every Xlib call on it, and all state, with one mutex. */
@@ -272,7 +272,7 @@ void *capCreateCaptureWindowA(const char *name, int style, int x, int y, int w, 
     return c ? (void *)c->win : NULL;
 }
 
-static int handle(Cap *c, int msg, int wp, int64_t lp) {
+static int handle(Cap *c, int msg, int wp, intptr_t lp) {
     switch (msg) {
     case DRIVER_CONNECT:
         if (wp != 0) return 0;
@@ -317,7 +317,7 @@ static int handle(Cap *c, int msg, int wp, int64_t lp) {
     return 0; /* SET_OVERLAY: the stand-in camera has no overlay hardware */
 }
 
-int SendMessage(void *hwnd, int msg, int wp, int64_t lp) {
+int SendMessageA(void *hwnd, int msg, int wp, intptr_t lp) {
     pthread_mutex_lock(&mu);
     Cap *c = find((Window)hwnd);
     int r = c ? handle(c, msg, wp, lp) : 0;
