@@ -249,6 +249,7 @@ Public Class Camera
         ' The path goes to the driver as a pointer to an ANSI string, so characters outside the
         ' ANSI code page cannot reach the file name.
         SendMessage(hWndC, WM_CAP_SAVEDIB, 0, ip)
+        Marshal.FreeHGlobal(ip)
     End Sub
 
     ''' <summary>
@@ -258,7 +259,9 @@ Public Class Camera
     Public Sub StartRecord(ByVal path As String)
         ' The capture file has to be set before WM_CAP_SEQUENCE, because the sequence writes to
         ' whatever file is set at that moment.
-        SendMessage(hWndC, WM_CAP_FILE_SET_CAPTURE_FILEA, 0, System.Runtime.InteropServices.Marshal.StringToHGlobalAnsi(path))
+        Dim ip As IntPtr = System.Runtime.InteropServices.Marshal.StringToHGlobalAnsi(path)
+        SendMessage(hWndC, WM_CAP_FILE_SET_CAPTURE_FILEA, 0, ip)
+        Marshal.FreeHGlobal(ip)
         SendMessage(hWndC, WM_CAP_SEQUENCE, 0, 0)
     End Sub
 
