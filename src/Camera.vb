@@ -18,6 +18,7 @@ Public Class Camera
         ByVal wMsg As Integer, _
         ByVal wParam As Integer, _
         ByVal lParam As IntPtr) As Boolean
+    Private Declare Function DestroyWindow Lib "User32.dll" (ByVal hWnd As IntPtr) As Boolean
 
     Private Const WM_USER = 1024
 
@@ -231,6 +232,7 @@ Public Class Camera
     Public Sub [Stop]()
         Try
             SendMessage(hWndC, WM_CAP_DRIVER_DISCONNECT, 0, 0)
+            DestroyWindow(hWndC)
             ' Clearing bStat makes the next Start run the full creation and setup again.
             bStat = False
         Catch ex As Exception

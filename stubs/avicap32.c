@@ -1,7 +1,8 @@
-/* Stand-in for Windows' avicap32.dll capture window and User32.dll's SendMessageA, with a stand-in
-   camera, under Mono on Linux. A capture window is an X11 child window of the host control; the
-   stand-in camera makes 320x240, 24-bit frames, each computed from its frame number. The stub
-   opens a Display of its own and guards every Xlib call on it, and all state, with one mutex. */
+/* Stand-in for Windows' avicap32.dll capture window and User32.dll's SendMessageA and
+   DestroyWindow, with a stand-in camera, under Mono on Linux. A capture window is an X11 child
+   window of the host control; the stand-in camera makes 320x240, 24-bit frames, each computed from
+   its frame number. The stub opens a Display of its own and guards every Xlib call on it, and all
+   state, with one mutex. */
 #include <X11/Xlib.h>
 #include <X11/Xatom.h>
 #include <X11/Xutil.h>
@@ -324,4 +325,21 @@ int SendMessageA(void *hwnd, int msg, int wp, intptr_t lp) {
     pthread_mutex_unlock(&mu);
     if (r && msg == DRIVER_DISCONNECT) pthread_join(c->worker, NULL);
     return r;
+}
+
+/* Destroying a capture window disconnects its driver first. */
+int DestroyWindow(void *hwnd) {
+    SendMessageA(hwnd, DRIVER_DISCONNECT, 0, 0);
+    pthread_mutex_lock(&mu);
+    Cap **p = &caps, *c;
+    while (*p && (*p)->win != (Window)hwnd) p = &(*p)->next;
+    if ((c = *p)) {
+        *p = c->next;
+        XFreeGC(dpy, c->gc);
+        XDestroyWindow(dpy, c->win);
+        XFlush(dpy);
+        free(c);
+    }
+    pthread_mutex_unlock(&mu);
+    return c != NULL;
 }
