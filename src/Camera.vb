@@ -304,7 +304,7 @@ Public Class Camera
         Clipboard.Clear()   '清除剪贴板中的数据
 
         '重新设置视频捕获程序(不知道为什么,只好这样作)
-        If hWndC.ToInt32 <> 0 Then  '窗口创建成功
+        If bStat Then  '摄像头已开始
                 SendMessage(hWndC, WM_CAP_SET_CALLBACK_VIDEOSTREAM, 0, 0)
                 SendMessage(hWndC, WM_CAP_SET_CALLBACK_ERROR, 0, 0)
                 SendMessage(hWndC, WM_CAP_SET_CALLBACK_STATUS, 0, 0)
