@@ -115,12 +115,8 @@ Public Class Camera
     Private mTop As Integer
 
 #Region "常量定义"
-    ''' <summary>
-    ''' 1084 is WM_USER (1024) + 60, the value of WM_CAP_GRAB_FRAME; 1054 is 1024 + 30, the value of
-    ''' WM_CAP_EDIT_COPY.
-    ''' </summary>
-    Const GET_FRAME As Long = 1084
-    Const COPY As Long = 1054
+    Const GET_FRAME As Long = WM_CAP_GRAB_FRAME
+    Const COPY As Long = WM_CAP_EDIT_COPY
 #End Region
 
 #Region " Video Capture Dialogs"
