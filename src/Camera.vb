@@ -257,7 +257,7 @@ Public Class Camera
     Public Sub StartRecord(ByVal path As String)
         ' The capture file has to be set before WM_CAP_SEQUENCE, because the sequence writes to
         ' whatever file is set at that moment.
-        Dim ip As IntPtr = System.Runtime.InteropServices.Marshal.StringToHGlobalAnsi(path)
+        Dim ip As IntPtr = Marshal.StringToHGlobalAnsi(path)
         SendMessage(hWndC, WM_CAP_FILE_SET_CAPTURE_FILEA, 0, ip)
         Marshal.FreeHGlobal(ip)
         SendMessage(hWndC, WM_CAP_SEQUENCE, 0, 0)
