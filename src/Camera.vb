@@ -290,8 +290,7 @@ Public Class Camera
         ' CaptureImage returns Nothing.
         If Clipboard.ContainsImage() Then   '检查剪贴板上的数据是否为图片
 
-            Dim bitmap As Bitmap = CType(Clipboard.GetData(DataFormats.Bitmap), Bitmap)
-            bmp = bitmap
+            bmp = CType(Clipboard.GetData(DataFormats.Bitmap), Bitmap)
 
         End If
 
