@@ -290,7 +290,7 @@ static int handle(Cap *c, int msg, int wp, intptr_t lp) {
         if (XGetSelectionOwner(dpy, CLIPBOARD) == c->win) XSetSelectionOwner(dpy, CLIPBOARD, None, CurrentTime);
         XFlush(dpy);
         return 1;
-    case SAVEDIB: return c->connected && save_dib(c, (const char *)(intptr_t)lp);
+    case SAVEDIB: return c->connected && save_dib(c, (const char *)lp);
     case GRAB_FRAME:
         if (!c->connected) return 0;
         take(c);
@@ -304,7 +304,7 @@ static int handle(Cap *c, int msg, int wp, intptr_t lp) {
         XFlush(dpy);
         return 1;
     case FILE_SET_CAPTURE_FILEA:
-        snprintf(c->capture_file, sizeof c->capture_file, "%s", (const char *)(intptr_t)lp);
+        snprintf(c->capture_file, sizeof c->capture_file, "%s", (const char *)lp);
         return 1;
     case SEQUENCE: return start_record(c);
     case STOP: return stop_record(c);
